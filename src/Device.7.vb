@@ -50,7 +50,7 @@ Partial Public Class Device
 
     Dim m_Cloud As Boolean = False
     Dim m_CloudKey As String = ""
-    Dim m_CloudUrl As String = "https://apps.galnotec.example/cloudcontacts/api/v1/"
+    Dim m_CloudUrl As String = My.Settings.CloudUrl
 
 
     Private m_LocalTel As String = ""
