@@ -26,6 +26,9 @@ Module Program
             If Left(sLine, 9) = "Branding." Then sBranding.Add(Mid(sLine, 10)) Else xConfig.Value(Left(sLine, InStr(sLine, "=") - 1)) = Mid(sLine, InStr(sLine, "=") + 1)
         Next
 
+        ' Mono's Registry.GetValue gives the default for a missing key, where Windows gives Nothing:
+        ' as on a machine where no serial number is registered, its key is there and empty.
+        If Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Classes\h3file") Is Nothing Then Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\Classes\h3file", "", "")
         m_Ui = New Control()
         m_Ui.CreateControl()
         m_Device = New Device()

@@ -266,7 +266,7 @@ Entity:
 		m_Contacts.Value("Id" & sEntityId, vbNullString) = ""
 		My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
 
-		PostEvent("CONTACTREMOVE", New dbPacket("Packet", "Id=" & Id))
+		PostEvent("CONTACTREMOVE", New dbPacket("Packet", "Id=" & sEntityId))
 
 		Return New dbResult("SUCCESS")
 

@@ -49,9 +49,9 @@ Block_Exit:
                 oContainer.Value("Page1\Name") = "Configuration"
                 Return oContainer
             Case "CONFIGURATION1"
-                Return New ConfigControl
+                Return New ConfigControl With {.m_Device = Me}
             Case "CONFIGURATIONCONTROL"
-                Return New ConfigControl
+                Return New ConfigControl With {.m_Device = Me}
             Case "SETTINGS"
                 Dim oSettings As New UCClient.dbPacket("Settings")
                 Return oSettings
@@ -228,6 +228,7 @@ Block_Exit:
             Case "ABSENCETEXT"
             Case "TRANSLATION"
                 m_Translate = value
+                devMELMEFENGlobal.m_Translate = value
             Case "LICENSE"
                 m_LicenseRequired = value
             Case "BRANDING"

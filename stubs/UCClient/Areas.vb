@@ -11,6 +11,7 @@ Namespace UCClient
         Public gLocations As New dbPacket("Locations")
 
         Private ReadOnly m_Lock As New Object
+        Private m_InternationalAccess As String = ""
         Private ReadOnly m_CountryColumns() As String = {"Code", "Name", "InternationalAccess", "StdAccess", "CountryCode", "LanguageCode"}
         Private ReadOnly m_AreaColumns() As String = {"CountryId", "Code", "Name", "NonGeographic", "DialingRule", "OverlayCode"}
 
@@ -94,12 +95,11 @@ Namespace UCClient
         Public Sub AddLocation(lId As Long)
             If lId <= 0 Then Exit Sub
             SyncLock m_Lock
-                If gLocations.HasSubPacket("Loc" & lId) Then Exit Sub
-            End SyncLock
-            Dim xLoc As dbPacket = ReadLocation(lId)
-            If xLoc Is Nothing Then Exit Sub
-            SyncLock m_Lock
-                If Not gLocations.HasSubPacket("Loc" & lId) Then gLocations.Append(xLoc)
+                If Not gLocations.HasSubPacket("Loc" & lId) Then
+                    Dim xLoc As dbPacket = ReadLocation(lId)
+                    If xLoc IsNot Nothing Then gLocations.Append(xLoc)
+                End If
+                If gLocations.HasSubPacket("Loc" & lId) Then m_InternationalAccess = gLocations.Value("Loc" & lId & "\Country\InternationalAccess")
             End SyncLock
         End Sub
 
@@ -199,7 +199,7 @@ Namespace UCClient
             Dim sDigits As String = DigitsOf(sText)
             Dim sFull As String
             If Left(sText, 1) = "+" Then
-                sFull = Mid(FixInternational_Deprecated(sText), 2)
+                sFull = Mid(CleanInternational(sText), 2)
             ElseIf xFrom Is Nothing OrElse Len(sDigits) = 0 Then
                 sFull = sDigits
             Else
@@ -228,7 +228,7 @@ Namespace UCClient
         ''' <summary>Where a number is, without a location: "+…", or without "+" international digits.</summary>
         Public Function GetLocationFromTel(sNumber As String) As dbPacket
             Dim sText As String = Trim(sNumber & "")
-            Dim sFull As String = If(Left(sText, 1) = "+", Mid(FixInternational_Deprecated(sText), 2), DigitsOf(sText))
+            Dim sFull As String = If(Left(sText, 1) = "+", Mid(CleanInternational(sText), 2), DigitsOf(sText))
             Return Describe(sNumber, sFull, Nothing)
         End Function
 
@@ -236,12 +236,23 @@ Namespace UCClient
         ''' A "+" number in clean form, "+" and the digits, a "(0)" after the country code
         ''' dropped: "+44 (0)161 496-0123" gives "+441614960123". Other numbers come back as they are.
         ''' </summary>
-        Public Function FixInternational_Deprecated(sNumber As String) As String
+        Private Function CleanInternational(sNumber As String) As String
             Dim sText As String = Trim(sNumber & "")
             If Left(sText, 1) <> "+" Then Return sNumber
             Dim sDigits As String = DigitsOf(Replace(sText, "(0)", ""))
             If Len(sDigits) = 0 Then Return sNumber
             Return "+" & sDigits
+        End Function
+
+        ''' <summary>
+        ''' A "+" number as it is dialled from the location last added: in clean form, with the
+        ''' international access code of its country in place of "+" ("+44 (0)161 496-0123" gives
+        ''' "00441614960123"). Without such a location it stays in "+" form.
+        ''' </summary>
+        Public Function FixInternational_Deprecated(sNumber As String) As String
+            Dim sClean As String = CleanInternational(sNumber)
+            If Left(sClean, 1) <> "+" OrElse Len(m_InternationalAccess) = 0 Then Return sClean
+            Return m_InternationalAccess & Mid(sClean, 2)
         End Function
 
     End Module

@@ -96,7 +96,7 @@ Namespace UCClient
                     End If
                 Loop
             Catch ex As Exception
-                If Not m_Closed Then DealError(ex.Message & " @ ClientTcpSession.Run")
+                If Not m_Closed AndAlso Not Environment.HasShutdownStarted Then DealError(ex.Message & " @ ClientTcpSession.Run")
             End Try
             Close()
         End Sub
