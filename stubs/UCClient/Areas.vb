@@ -109,11 +109,7 @@ Namespace UCClient
             SyncLock m_Lock
                 Dim xLoc As dbPacket = gLocations.SubPacket("Loc" & lId, False)
                 If Not xLoc.Valid Then Return Nothing
-                Dim xCopy As New dbPacket("Location")
-                For Each xChild As dbPacket In xLoc.SubPackets()
-                    xCopy.Append(xChild)
-                Next
-                Return xCopy
+                Return xLoc.Clone("Location")
             End SyncLock
         End Function
 
