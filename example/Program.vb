@@ -5,7 +5,7 @@
 '   Example.exe [configuration file] [Key=Value …] [Branding.Key=Value …] [-trace]
 ' A command is a method name and its arguments, separated by spaces ("quoted" where they hold
 ' spaces); a packet argument is written Key=Value;Key=Value, e.g.
-'   MakeCall 01614960123      Search Contact Who=Ann      Save Contact "" Contact=Ann;Telephone\Phone1=0161
+'   GetProperty COUNTRIES      Save Contact dora "Contact=Dora Ng;Telephone\Phone1=01134960001"
 Imports System.Reflection
 Imports devMELMEFEN
 
