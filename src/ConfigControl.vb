@@ -109,6 +109,7 @@ Resume Next
             i = i + 1
             If i Mod 10 = 0 Then Application.DoEvents()
         End While
+        rLoc.Close()
         locArea.Enabled = True
         locCountry.Enabled = True
         locArea.Text = s
@@ -146,6 +147,7 @@ Resume Next
             l.StdAccess = rLoc("StdAccess") & ""
             locCountry.Items.Add(l)
         End While
+        rLoc.Close()
 
         Exit Sub
 EH:

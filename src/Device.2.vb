@@ -88,9 +88,9 @@ Partial Public Class Device
                             sState = Connections(i).State
                         End If
 
-                        ' DurationTotal is the seconds from the stored Start to now. A connection
-                        ' with no Start gets 0.
-                        Connections(i).Value("Call\DurationTotal") = DateDiff(DateInterval.Second, CDate(Connections(i).Value("Start", Now)), Now)
+                        ' DurationTotal is the seconds from the stored Start (UTC) to now. A
+                        ' connection with no Start gets 0.
+                        Connections(i).Value("Call\DurationTotal") = DateDiff(DateInterval.Second, CDate(Connections(i).Value("Start", Date.Now.ToUniversalTime)), Date.Now.ToUniversalTime)
 
                         Exit For
                     End If
@@ -114,8 +114,8 @@ Partial Public Class Device
                         ' Grows the array by exactly one slot, for example UBound 3 becomes 4.
                         ReDim Preserve Connections(0 To i)
                         Connections(i) = New Connection()
-                        Connections(i).Value("Start") = Date.Now.ToUniversalTime
                     End If
+                    Connections(i).Value("Start") = Date.Now.ToUniversalTime
 
                     Connections(i).Value("Id") = ConnId
 
@@ -318,7 +318,7 @@ ET:
         ' the ";"-ended patterns removed below.
         Select Case sState
             Case "DIALBACK"
-                sAvailableActions = "Answer;Hangup"
+                sAvailableActions = "Answer;Hangup;"
             Case "TRANSFERING"
                 sAvailableActions = "Cancel"
             Case "COMPLETED"

@@ -51,7 +51,7 @@ Partial Public Class Device
 						' local side of the call.
 						xCall.Value("CallHistory\CalledTel", vbNullString) = m_Device
 
-						xEntity = m_Directory.SubPacket("Dev" & xCall.Value("CallHistory\CallerTel", vbNullString))
+						xEntity = m_Directory.SubPacket("Dev" & Replace(xCall.Value("CallHistory\CallerTel", vbNullString), "+", "_"))
 						If xEntity.Valid Then xCall.Value("CallerContact\Name", vbNullString) = xEntity.Value("Name", vbNullString)
 
 						Dim xSearch As dbResult = Search1("Contact", New dbFilter("Telephone", xCall.Value("CallHistory\CallerTel", vbNullString)))
@@ -62,7 +62,7 @@ Partial Public Class Device
 					Case Is = "OUT"
 						xCall.Value("CallHistory\CallerTel", vbNullString) = m_Device
 
-						xEntity = m_Directory.SubPacket("Dev" & xCall.Value("CallHistory\CalledTel", vbNullString))
+						xEntity = m_Directory.SubPacket("Dev" & Replace(xCall.Value("CallHistory\CalledTel", vbNullString), "+", "_"))
 						If xEntity.Valid Then xCall.Value("CalledContact\Name", vbNullString) = xEntity.Value("Name", vbNullString)
 
 						Dim xSearch As dbResult = Search1("Contact", New dbFilter("Telephone", xCall.Value("CallHistory\CalledTel", vbNullString)))
@@ -92,11 +92,11 @@ Partial Public Class Device
 			oleCommand.Dispose()
 			Return New dbResult("FAILURE", "NOROWS")
 		End If
-		' Converts the page number into rows to skip, always counting 50 rows per page; page 3
-		' skips 100 rows, and page 1 or lower skips none.
-		iPageNo = (iPageNo - 1) * 50
 		' Zero or a negative row limit means 50 rows.
 		If iMaxRows <= 0 Then iMaxRows = 50
+		' Converts the page number into rows to skip, counting iMaxRows rows per page; with 50
+		' rows, page 3 skips 100 rows, and page 1 or lower skips none.
+		iPageNo = (iPageNo - 1) * iMaxRows
 		While oleReader.Read
 			If iPageNo > 0 Then
 				iPageNo -= 1
@@ -112,7 +112,7 @@ Partial Public Class Device
 			xCall.Value("DurationTotal", vbNullString) = oleReader.Item("Duration")
 			xCall.Value("Direction", vbNullString) = oleReader.Item("Direction")
 			xCall.Value("CallHistory\CallerTel", vbNullString) = oleReader.Item("CallerTel")
-			xEntity = m_Directory.SubPacket("Dev" & oleReader.Item("CallerTel"))
+			xEntity = m_Directory.SubPacket("Dev" & Replace(oleReader.Item("CallerTel") & "", "+", "_"))
 			xCall.Value("CallerContact\Name", vbNullString) = xEntity.Value("Name", vbNullString)
 
 			Dim xSearch As dbResult = Search1("Contact", New dbFilter("Telephone", oleReader.Item("CallerTel")))
@@ -122,7 +122,7 @@ Partial Public Class Device
 			End If
 
 			xCall.Value("CallHistory\CalledTel", vbNullString) = oleReader.Item("CalledTel")
-			xEntity = m_Directory.SubPacket("Dev" & oleReader.Item("CalledTel"))
+			xEntity = m_Directory.SubPacket("Dev" & Replace(oleReader.Item("CalledTel") & "", "+", "_"))
 			xCall.Value("CalledContact\Name", vbNullString) = xEntity.Value("Name", vbNullString)
 
 			Dim xSearch2 As dbResult = Search1("Contact", New dbFilter("Telephone", oleReader.Item("CalledTel")))
@@ -241,6 +241,7 @@ Entity:
 			xContact.Value("ShowText", vbNullString) = QT("Show contact", False, "", "")
 			xContact.Value("DisplayName", vbNullString) = GetDisplayName(xContact)
 			xEntities.Append(xContact)
+			If iMaxRows > 0 AndAlso xEntities.Count() = iMaxRows Then Exit For
 		Next
 		' No matches is reported as a failure, not as an empty success.
 		If xEntities.Count() = 0 Then Return New dbResult("FAILURE", "NODATA")
@@ -264,7 +265,10 @@ Entity:
 		If m_Cloud Then Return CloudDelete(sType, sEntityId)
 
 		m_Contacts.Value("Id" & sEntityId, vbNullString) = ""
+		On Error Resume Next
 		My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
+		If Err.Number <> 0 Then DealError(Err.Description & " @ Delete1") : Return New dbResult("FAILURE", "NOTAVAILABLE")
+		On Error GoTo [Catch]
 
 		PostEvent("CONTACTREMOVE", New dbPacket("Packet", "Id=" & sEntityId))
 
@@ -346,7 +350,10 @@ Entity:
 		xValues.Value("Id", vbNullString) = sEntityId
 		' A clone is stored so later changes to xValues do not alter the saved contact.
 		m_Contacts.SubPacket("Id" & sEntityId, True) = xValues.Clone("")
+		On Error Resume Next
 		My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
+		If Err.Number <> 0 Then DealError(Err.Description & " @ Save1") : Return New dbResult("FAILURE", "NOTAVAILABLE")
+		On Error GoTo [Catch]
 
 		xValues.Value("Id", vbNullString) = sEntityId
 		PostEvent("CONTACTUPDATE", xValues)

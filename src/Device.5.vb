@@ -84,21 +84,19 @@ Block_Exit:
         End If
 
         nStream = nResp.GetResponseStream()
-        ' The response is decoded with the system default code page, while the request body is
-        ' sent as UTF-8.
-        nEncoding = System.Text.Encoding.GetEncoding(0)
+        ' The response is decoded as UTF-8, as the request body is sent.
+        nEncoding = System.Text.Encoding.UTF8
         nReader = New StreamReader(nStream, nEncoding)
         If nReader Is Nothing Then
             Return ""
         End If
         sRet = nReader.ReadToEnd()
+        ' The status enum converts to its numeric text, e.g. "200". Callers test only for "200",
+        ' so 201 or 204 count as failure. It is read before the response is closed.
+        sResp = nResp.StatusCode
         nReader.Close()
         nStream.Close()
         nResp.Close()
-
-        ' The status enum converts to its numeric text, e.g. "200". Callers test only for "200",
-        ' so 201 or 204 count as failure.
-        sResp = nResp.StatusCode
 
         Return sRet
 

@@ -165,6 +165,7 @@ Block_Exit:
                 Else
                     AppendLog("Areas.lib not available", "")
                 End If
+                Connection.Close()
                 Return oCountries
             Case "AREAS"
                 Dim oAreas As New dbPacket("Areas")
@@ -197,6 +198,7 @@ Block_Exit:
                 Else
                     AppendLog("Areas.lib not available", "")
                 End If
+                Connection.Close()
                 Return oAreas
             Case "LOCATION"
                 Return m_Location.Clone("Location")

@@ -425,7 +425,7 @@ EH:     DealError(Err.Description & "  @  basMELMEFEN.m_Session_AsyncEvent")
             ' base 16. For example, "2F" gives 47.
             Dim iLen As Integer = Val("&h" & sLen)
             sText = Mid(sText, InStr(sText & vbCrLf, vbCrLf) + 2)
-            Dim sMsg As String = Left(sText, iLen - 1)
+            Dim sMsg As String = Left(sText, iLen)
             ' Skips the chunk and the CRLF after it. For iLen = 47, the chunk fills positions 1 to
             ' 47, the CRLF fills 48 and 49, and the rest starts at 50.
             sText = Mid(sText, iLen + 3)

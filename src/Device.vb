@@ -128,9 +128,10 @@ L1:
                         Return New Connection(xConn)
                     End If
                     ' With no id given, this returns the first connection whose state appears in
-                    ' the comma-separated State list, or any connection when State is empty. A
-                    ' comma is appended to both sides so that "CONN" does not match "CONNECTED,".
-                    If Len(ConnectionId) = 0 AndAlso (InStr(State & ",", oConn.Value("State") & ",", CompareMethod.Text) Or Len(State) = 0) Then
+                    ' the comma-separated State list, or any connection when State is empty. Both
+                    ' sides are enclosed in commas so that "CONN" does not match "CONNECTED" and
+                    ' "CONNECTED" does not match "DISCONNECTED".
+                    If Len(ConnectionId) = 0 AndAlso (InStr("," & State & ",", "," & oConn.Value("State") & ",", CompareMethod.Text) Or Len(State) = 0) Then
                         ' Both ByRef arguments are overwritten with the id and state of the
                         ' connection found.
                         ConnectionId = oConn.Id

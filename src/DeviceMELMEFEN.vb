@@ -39,7 +39,7 @@ Partial Public Class Device : Implements IDevice
             End If
             p = InStr(n, sText, ChrW(129))
             If p > 0 And p < m Then m = p - n
-            If m <= Len(sText) Then
+            If m + n - 1 <= Len(sText) Then
                 sJson = Mid(sText, n, m)
                 sText = Mid(sText, m + n)
             Else
@@ -48,6 +48,7 @@ Partial Public Class Device : Implements IDevice
             End If
             If Len(sJson) <= 1 Then Continue Do
             packet = JsonToPacket(sJson)
+            If packet Is Nothing Then Continue Do
             DiagnosticsOutput("Rcv: " & packet.DebugOutput())
             Select Case UCase(packet.Value("Notification\Event"))
                 Case "REGISTRATION"

@@ -20,6 +20,7 @@ Public Class CallTests
             Assert.Equal(1, oHost.Device.ConnectionsCount)
             Assert.Equal(1, oHost.Device.ConnectionIndex(sId))
             Assert.Equal(sId, oHost.Device.GetConnectionId("CONNECTED"))
+            Assert.Equal("", oHost.Device.GetConnectionId("DISCONNECTED"))
             Assert.Equal("CONNECTED", oHost.Device.GetConnection(sId).State)
             Assert.Equal(sId, oHost.Device.GetConnection(1).Id)
             Assert.Equal(1, CType(oHost.Device.GetProperty("CONNECTIONS"), dbPacket).Count)
@@ -74,6 +75,14 @@ Public Class CallTests
             oHost.Device.TransferCancel("2", "1")
             oHost.WaitFor("CONNECTIONREMOVE", "ConnectionId", "1")
             Assert.Equal("CONNECTED", oHost.WaitFor("CONNECTIONUPDATE", "State", "CONNECTED", oHost.EventCount() - 3).Value("State"))
+
+            Dim iSeen As Integer = oHost.EventCount()
+            oHost.Phone.RingIn("01134960002")
+            Dim sNext As String = oHost.WaitFor("CONNECTIONUPDATE", "State", "RINGING", iSeen).Value("ConnectionId")
+            Thread.Sleep(1200)
+            oHost.Device.Answer(sNext)
+            Assert.InRange(CInt(oHost.WaitFor("CONNECTIONUPDATE", "State", "CONNECTED", iSeen).Value("Call\DurationTotal")), 1, 60)
+            oHost.Device.Hangup(sNext)
             oHost.Device.Hangup("2")
             oHost.WaitFor("STATEUPDATE", "State", "ONHOOK")
         End Using
@@ -106,6 +115,17 @@ Public Class CallTests
             Assert.Equal("Bob Stone", xCalls.FirstEntity.Value("CallerContact\Name"))
             Assert.Equal("I", xCalls.FirstEntity.Value("Direction"))
             Assert.Empty(oHost.Device.GetCalls(Nothing, 50, 2).Entities)
+
+            ' Pages hold as many rows as asked for: with the newest first, page 2 of one-row pages
+            ' is the first call.
+            iSeen = oHost.EventCount()
+            oHost.Phone.RingIn("01134960002")
+            oHost.WaitFor("CONNECTIONUPDATE", "State", "RINGING", iSeen)
+            oHost.Device.Answer("")
+            Thread.Sleep(3200)
+            oHost.Device.Hangup("")
+            oHost.WaitFor("CONNECTIONCOMPLETE", "", "", iSeen)
+            Assert.Equal("02079460456", oHost.Device.GetCalls(Nothing, 1, 2).FirstEntity.Value("CallHistory\CallerTel"))
         End Using
     End Sub
 

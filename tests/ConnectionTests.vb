@@ -14,6 +14,15 @@ Public Class ConnectionTests
             Assert.Equal("Ann Lee", xByName.FirstEntity.Value("DisplayName"))
             Assert.Equal("07700900123", oHost.Device.Search("", New dbFilter("Telephone", "07700900123")).FirstEntity.Value("Telephone\Mobile"))
             Assert.Empty(oHost.Device.Search("", New dbFilter("Who", "Ann Stone")).Entities)
+
+            ' A frame that arrives in two reads, the first holding fewer characters than its
+            ' header and payload, is kept until the rest arrives.
+            Dim sJson As String = "{""notification"":{""event"":""ContactProperties"",""parameters"":{""properties"":{""property"":[{""key"":""DisplayName"",""value"":""Cy Frame""},{""key"":""WorkPhone"",""value"":""207""}]},""id"":""7""}}}"
+            Dim sFrame As String = ChrW(129) & ChrW(126) & ChrW(Len(sJson) \ 256) & ChrW(Len(sJson) Mod 256) & sJson
+            Dim oReceive As Reflection.MethodInfo = GetType(Device).GetMethod("m_EventsSession_AsyncText", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            oReceive.Invoke(oHost.Device, {Left(sFrame, Len(sJson))})
+            oReceive.Invoke(oHost.Device, {Mid(sFrame, Len(sJson) + 1)})
+            Assert.Equal("Cy Frame", oHost.Device.Search("", New dbFilter("Who", "Cy")).FirstEntity.Value("DisplayName"))
             Assert.Equal("FAILURE", oHost.Device.Search("", New dbFilter("Who", "")).Value("Result"))
 
             Assert.Equal("Extension 201", oHost.Device.GetPeer("201").Value("Name"))

@@ -34,6 +34,16 @@ Public Class ContactTests
             Assert.Equal("SUCCESS", oHost.Device.Delete("Contact", sId).Value("Result"))
             Assert.Equal(sId, oHost.WaitFor("CONTACTREMOVE").Value("Id"))
             Assert.Equal("NODATA", oHost.Device.GetContactData("Contact", sId).Value("ErrorCode"))
+
+            ' A contact file that cannot be written fails the change.
+            Dim sFile As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Contacts.dat")
+            File.Delete(sFile)
+            Directory.CreateDirectory(sFile)
+            Dim iSeen As Integer = oHost.EventCount()
+            Assert.Equal("NOTAVAILABLE", oHost.Device.Save("Contact", "", NewContact("Hal Roe", "1")).Value("ErrorCode"))
+            Assert.Equal("NOTAVAILABLE", oHost.Device.Delete("Contact", sId).Value("ErrorCode"))
+            Assert.Equal(iSeen, oHost.EventCount())
+            Directory.Delete(sFile)
         End Using
     End Sub
 
@@ -44,12 +54,12 @@ Public Class ContactTests
         Try
             Using oHost As New HostedDevice("User=ann&Password=secret", Nothing, {"CloudContacts=partner"})
                 Assert.Equal("SUCCESS", oHost.Device.Save("Contact", "", NewContact("Dora Ng", "0113 496 0001")).Value("Result"))
-                Assert.Equal("SUCCESS", oHost.Device.Save("Contact", "", NewContact("Eve Ray", "01134960002")).Value("Result"))
+                Assert.Equal("SUCCESS", oHost.Device.Save("Contact", "", NewContact("Zoë Ray", "01134960002")).Value("Result"))
                 Assert.Equal(2, oCloud.Contacts.Count)
 
-                Dim sId As String = oCloud.Contacts.First(Function(x) x.Value("name") = "Eve Ray").Key
+                Dim sId As String = oCloud.Contacts.First(Function(x) x.Value("name") = "Zoë Ray").Key
                 Dim xContact As dbResult = oHost.Device.GetContactData("Contact", sId)
-                Assert.Equal("Eve Ray", xContact.Value("Contact"))
+                Assert.Equal("Zoë Ray", xContact.Value("Contact"))
                 Assert.Equal("01134960002", xContact.Value("Telephone\Phone1"))
                 Assert.Equal("Leeds", xContact.Value("Address\Main\Town"))
                 Assert.Equal("x@example.com", xContact.Value("Email"))

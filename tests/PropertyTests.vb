@@ -15,6 +15,12 @@ Public Class PropertyTests
         oThread.Start()
     End Sub
 
+    ''' <summary>How many files this process holds open on Areas.lib.</summary>
+    Private Shared Function OpenAreaFiles() As Integer
+        Dim oList As New Diagnostics.ProcessStartInfo("ls", "-l /proc/" & Diagnostics.Process.GetCurrentProcess().Id & "/fd") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Return Diagnostics.Process.Start(oList).StandardOutput.ReadToEnd().Split({"Areas.lib"}, StringSplitOptions.None).Length - 1
+    End Function
+
     Private Shared Function Find(Of T As Control)(oForm As Form, sName As String) As T
         Return CType(oForm.Controls.Find(sName, True).First(), T)
     End Function
@@ -86,10 +92,13 @@ Public Class PropertyTests
     <Fact>
     Public Sub Properties_give_the_locations_lists_and_names()
         Using oHost As New HostedDevice(HostedDevice.Manchester)
+            ' Both lists close their database.
+            Dim iOpen As Integer = OpenAreaFiles()
             Dim xCountries As dbPacket = oHost.Device.GetProperty("COUNTRIES")
             Dim xUk As dbPacket = xCountries.SubPackets().First(Function(x) x.Value("Name") = "44 - United Kingdom")
             Dim xAreas As dbPacket = oHost.Device.GetProperty("AREAS:" & xUk.Id)
             Assert.Contains(xAreas.SubPackets(), Function(x) x.Value("Name") = "44161 - Manchester")
+            Assert.Equal(iOpen, OpenAreaFiles())
             Assert.DoesNotContain(xAreas.SubPackets(), Function(x) x.Value("Name").EndsWith("Mobile"))
             Assert.Equal("London", CType(oHost.Device.GetProperty("AREA:02079460456"), dbPacket).Value("Area\Name"))
             Assert.Equal("0161", CType(oHost.Device.GetProperty("LOCATION"), dbPacket).Value("LocationArea"))

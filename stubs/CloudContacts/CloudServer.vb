@@ -218,10 +218,8 @@ Public Class CloudServer
         Return New JObject(New JProperty("errors", New JArray(New JObject(New JProperty("message", message)))))
     End Function
 
-    ' Non-ASCII is escaped, so the reply reads the same whatever code page the client decodes with.
     Private Shared Sub Reply(ctx As HttpListenerContext, status As Integer, answer As JObject)
-        Dim settings As New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeNonAscii}
-        Dim bytes As Byte() = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(answer, Formatting.None, settings))
+        Dim bytes As Byte() = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(answer, Formatting.None))
         ctx.Response.StatusCode = status
         ctx.Response.ContentType = "application/json; charset=utf-8"
         ctx.Response.ContentLength64 = bytes.Length

@@ -14,6 +14,11 @@ Namespace Global.System.Data.OleDb
 
         Private m_Sqlite As SqliteConnection
 
+        ''' <summary>The last reader opened; while it is open the connection takes no other command.</summary>
+        Friend OpenReader As OleDbDataReader
+        ''' <summary>The commands run on it, whose prepared statements would keep the file open.</summary>
+        Friend ReadOnly Commands As New List(Of SqliteCommand)
+
         Public Property ConnectionString As String = ""
 
         Public Sub New()
@@ -77,7 +82,13 @@ Namespace Global.System.Data.OleDb
             m_Sqlite = xSqlite
         End Sub
 
+        ''' <summary>Closes its reader and commands too, and so the file, as the Access engine does.</summary>
         Public Sub Close()
+            If OpenReader IsNot Nothing Then OpenReader.Close()
+            For Each xCommand As SqliteCommand In Commands
+                xCommand.Dispose()
+            Next
+            Commands.Clear()
             If m_Sqlite IsNot Nothing Then
                 m_Sqlite.Dispose()
                 m_Sqlite = Nothing
@@ -109,12 +120,17 @@ Namespace Global.System.Data.OleDb
             If m_Connection Is Nothing OrElse m_Connection.State <> ConnectionState.Open Then
                 Throw New InvalidOperationException("The command requires an open and available Connection.")
             End If
+            If m_Connection.OpenReader IsNot Nothing AndAlso Not m_Connection.OpenReader.IsClosed Then
+                Throw New InvalidOperationException("There is already an open DataReader associated with this Connection which must be closed first.")
+            End If
             m_Command.Connection = m_Connection.Sqlite
+            If Not m_Connection.Commands.Contains(m_Command) Then m_Connection.Commands.Add(m_Command)
         End Sub
 
         Public Function ExecuteReader() As OleDbDataReader
             Attach()
-            Return New OleDbDataReader(m_Command.ExecuteReader())
+            m_Connection.OpenReader = New OleDbDataReader(m_Command.ExecuteReader())
+            Return m_Connection.OpenReader
         End Function
 
         Public Function ExecuteNonQuery() As Integer
@@ -163,6 +179,12 @@ Namespace Global.System.Data.OleDb
         Default Public ReadOnly Property Item(sName As String) As Object
             Get
                 Return m_Reader(sName)
+            End Get
+        End Property
+
+        Friend ReadOnly Property IsClosed As Boolean
+            Get
+                Return m_Reader.IsClosed
             End Get
         End Property
 

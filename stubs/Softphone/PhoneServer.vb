@@ -167,7 +167,7 @@ Public Class PhoneServer
             SyncLock sessions
                 sessions.Add(id)
             End SyncLock
-            Dim chunk As String = "{""session_id"":""" & id & """}" & vbLf
+            Dim chunk As String = "{""session_id"":""" & id & """}"
             Reply(sock, "201 Created", "Content-Type: application/json" & vbCrLf & "Transfer-Encoding: chunked" & vbCrLf & vbCrLf &
                   Hex(chunk.Length) & vbCrLf & chunk & vbCrLf & "0" & vbCrLf & vbCrLf)
             Return 0
