@@ -15,7 +15,7 @@ Namespace Global.System.Data.OleDb
         Private m_Sqlite As SqliteConnection
 
         ''' <summary>The last reader opened; while it is open the connection takes no other command.</summary>
-        Friend OpenReader As OleDbDataReader
+        Friend OpenReader As SqliteDataReader
         ''' <summary>The commands run on it, whose prepared statements would keep the file open.</summary>
         Friend ReadOnly Commands As New List(Of SqliteCommand)
 
@@ -129,8 +129,8 @@ Namespace Global.System.Data.OleDb
 
         Public Function ExecuteReader() As OleDbDataReader
             Attach()
-            m_Connection.OpenReader = New OleDbDataReader(m_Command.ExecuteReader())
-            Return m_Connection.OpenReader
+            m_Connection.OpenReader = m_Command.ExecuteReader()
+            Return New OleDbDataReader(m_Connection.OpenReader)
         End Function
 
         Public Function ExecuteNonQuery() As Integer
@@ -179,12 +179,6 @@ Namespace Global.System.Data.OleDb
         Default Public ReadOnly Property Item(sName As String) As Object
             Get
                 Return m_Reader(sName)
-            End Get
-        End Property
-
-        Friend ReadOnly Property IsClosed As Boolean
-            Get
-                Return m_Reader.IsClosed
             End Get
         End Property
 
