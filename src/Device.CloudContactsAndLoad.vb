@@ -13,12 +13,12 @@ Partial Public Class Device
     Public Sub CloudLoad()
         ' On an error the handler logs it and Resume Next continues with the statement after the
         ' failing one, so a failure never ends the method early.
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & "  @  dev.CloudLoad")
         Resume Next
-Block_Exit:
+SkipError:
 
         Dim sResp As String = ""
         Dim sAuth As String
@@ -41,15 +41,15 @@ Block_Exit:
 
     End Sub
     Public Function CloudRequest(ByVal sUrl As String, ByRef sResp As String, ByVal sMethod As String, ByVal sBody As String) As String
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & "  @  dev.CloudRequest")
         ' Any runtime error marks the call as failed, so callers comparing with "200" treat it as
         ' a failure.
         sResp = "400"
         Resume Next
-Block_Exit:
+SkipError:
 
         Dim nReq As HttpWebRequest
         Dim sRet As String
@@ -119,12 +119,12 @@ Block_Exit:
         Return nResp
     End Function
     Private Function CloudDelete(ByVal sType As String, ByVal sEntityId As String) As dbResult
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ dev.CloudDelete")
         Resume Next
-Block_Exit:
+SkipError:
 
         Dim sResp As String = ""
 
@@ -138,12 +138,12 @@ Block_Exit:
 
     End Function
     Private Function CloudSave(ByVal sType As String, ByVal sEntityId As String, ByVal xValues As dbPacket)
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ dev.CloudSave")
         Resume Next
-Block_Exit:
+SkipError:
 
         Dim xReq As dbPacket
 
@@ -175,23 +175,23 @@ Block_Exit:
 
     End Function
     Private Function CloudGetContactData(ByVal sType As String, ByVal sContactId As String) As dbResult
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ dev.CloudGetContactData")
         Resume Next
-Block_Exit:
+SkipError:
         ' A single contact is fetched through the search path, using the Id filter.
         Dim xRes As dbResult = CloudSearch("Contact", New dbFilter("Id", sContactId))
         Return New dbResult(xRes.Value("Result"), xRes.FirstEntity)
     End Function
     Private Function CloudSearch(ByVal sType As String, ByVal Filter As dbPacket) As dbResult
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & "  @  dev.CloudSearch")
         Resume Next
-Block_Exit:
+SkipError:
 
         Dim sResp As String = ""
         Dim sAuth As String
@@ -260,13 +260,13 @@ Block_Exit:
 
 
     Public Function DoAction1Custom(ByVal sAction As String, ByVal sContactId As String, ByVal xValues As dbPacket) As dbResult
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         m_Error = Err.Description
         AppendLog("Error: " & sAction & "-" & m_Error, "")
         Resume Next
-Block_Exit:
+SkipError:
 
         Select Case UCase(sAction)
             Case "SHOWPHONE"
@@ -292,12 +292,12 @@ Block_Exit:
     Public Event PeerEvent As Interfaces.IDevicePeers.PeerEventEventHandler Implements Interfaces.IDevicePeers.PeerEvent
 
     Public Function Initialize(Config As dbPacket) As dbResult Implements Interfaces.IDevice.Initialize
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ Initialize")
         Resume Next
-Block_Exit:
+SkipError:
 
         Return InitializeBase(Config)
 
@@ -305,13 +305,13 @@ Block_Exit:
 
 
     Public Function Load() As dbResult Implements Interfaces.IDevice.Load
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         m_Error = Err.Description
         AppendLog("Error: " & m_Error, "")
         Resume Next
-Block_Exit:
+SkipError:
 
         Dim xResult As New dbResult("SUCCESS")
 
@@ -371,12 +371,12 @@ Block_Exit:
     End Function
 
     Public Function RegistryKey() As String
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ devEquipment.RegistryKey")
         Resume Next
-Block_Exit:
+SkipError:
         Dim sAppName As String = Common.gAppDisplayName
         If m_Branding2 IsNot Nothing Then
             sAppName = m_Branding2.GetText("ApplicationDisplayName", sAppName)
@@ -385,13 +385,13 @@ Block_Exit:
         Return "HKEY_CURRENT_USER\Software\" & Replace(sAppName, " ", "")
     End Function
     Public Function Unload() As dbResult Implements Interfaces.IDevice.Unload
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         m_Error = Err.Description
         AppendLog("Error: " & m_Error, "")
         Resume Next
-Block_Exit:
+SkipError:
 
         AppendLog("Unloading", "")
 
@@ -403,12 +403,12 @@ Block_Exit:
 
 
     Public Function GetPicture(sPicture As String, sState As String) As Image Implements Interfaces.IDevice.GetPicture
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ GetPicture")
         Resume Next
-Block_Exit:
+SkipError:
 
         ' The name is compared in upper case. Every name other than ICON gets the second image.
         Select Case UCase(sPicture)

@@ -19,7 +19,7 @@ Partial Public Class Device
 
     '--- Update status information about a subscribed or connected contact
     Private Sub PostConnectionEvent(ByVal ConnId As String, ByVal sState As String, Optional ByVal Vars As dbPacket = Nothing)
-        On Error GoTo ET
+        On Error GoTo EH
         Dim i As Integer
         Dim oC As Connection
         Dim iConnId As Integer
@@ -263,7 +263,7 @@ Partial Public Class Device
         PostStateEvent(sDeviceState, "")
 
         Exit Sub
-ET:
+EH:
         ' Errors are logged and execution continues at the next statement, so one failing step
         ' does not stop the rest.
         DealError(Err.Description & " @ PostConnectionEvent")
@@ -272,7 +272,7 @@ ET:
 
     '--- Signal a system-level event, mobile and desktop WhiteLabel applications can handle.
     Public Sub RaiseDeviceEvent(ByVal Vars As dbPacket)
-        On Error GoTo ET
+        On Error GoTo EH
 
         ' Device and pending events share this lock, so their handlers never run at the same time
         ' for one device.
@@ -280,14 +280,14 @@ ET:
             RaiseEvent DeviceEvent(Vars)
         End SyncLock
         Exit Sub
-ET:
+EH:
         DealError(Err.Description & " @ RaiseDeviceEvent")
         Resume Next
     End Sub
 
     '--- Add actions to the Softkeys to add to the ContactMenu
     Private Sub AddCallActions(ByRef xPacket As dbPacket)
-        On Error GoTo ET
+        On Error GoTo EH
 
         Dim sAvailableActions As String
         Dim sAction As String
@@ -455,14 +455,14 @@ ET:
         xPacket.SubPacket("Actions", False) = p
 
         Exit Sub
-ET:
+EH:
         DealError(Err.Description & " @ Device.AddCallActions")
         Resume Next
     End Sub
 
     '--- Inform the UC-Client of a pending or accepted request
     Private Sub PostPendingEvent(ByVal sPendingId As String, Optional ByVal Result As dbResult = Nothing)
-        On Error GoTo ET
+        On Error GoTo EH
 
         If Result Is Nothing Then
             Result = New dbResult()
@@ -477,7 +477,7 @@ ET:
             RaiseEvent PendingEvent(Result)
         End SyncLock
         Exit Sub
-ET:
+EH:
         DealError(Err.Description & " @ PostPendingEvent")
         Resume Next
     End Sub

@@ -102,7 +102,7 @@ Partial Public Class Device
 				iPageNo -= 1
 				' Skipped rows jump past the whole body, so they use no lookups and do not
 				' count against iMaxRows.
-				GoTo Entity
+				GoTo NextRow
 			End If
 			iEntity = iEntity + 1
 			xCall = New dbPacket("ConnectionHistory")
@@ -138,7 +138,7 @@ Partial Public Class Device
 
 			iMaxRows -= 1
 			If iMaxRows <= 0 Then Exit While
-Entity:
+NextRow:
 		End While
 
 		oleReader.Close()

@@ -17,12 +17,12 @@ Partial Public Class Device
     Public Function GetProperty(ByVal sProperty As String) As Object Implements Interfaces.IDevice.GetProperty
         ' Normal entry jumps past the handler. A statement that fails later is logged by
         ' DealError, and execution resumes at the statement after it, so the function carries on.
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ GetProperty")
         Resume Next
-Block_Exit:
+SkipError:
 
         Dim oContainer As UCClient.dbPacket
 
@@ -215,12 +215,12 @@ Block_Exit:
     End Function
 
     Public Sub SetProperty(sProperty As String, value As Object) Implements Interfaces.IDevice.SetProperty
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ SetProperty")
         Resume Next
-Block_Exit:
+SkipError:
 
         Select Case UCase(sProperty)
             ' These properties are accepted and ignored.
@@ -247,12 +247,12 @@ Block_Exit:
     End Sub
 
     Public Function GetPeer(sId As String) As UCClient.dbPacket Implements Interfaces.IDevicePeers.GetPeer
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ GetPeer")
         Resume Next
-Block_Exit:
+SkipError:
 
         Dim oPeer As UCClient.dbPacket
 
@@ -265,12 +265,12 @@ Block_Exit:
     End Function
 
     Public Function GetPeers(Filter As UCClient.dbPacket) As UCClient.dbPacket Implements Interfaces.IDevicePeers.GetPeers
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ GetPeers")
         Resume Next
-Block_Exit:
+SkipError:
 
         Dim oPeers As UCClient.dbPacket
 
@@ -283,13 +283,13 @@ Block_Exit:
     Public Function MakeCall(sNumber As String, Optional sCustom As String = "") As UCClient.dbResult Implements Interfaces.IDeviceTelephony.MakeCall
         Dim sError As String = ""
 
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         sError = Err.Description
         DealError(sError + " @ devMELMEFEN.MakeCall(" & sNumber & ")")
         Resume Next
-Block_Exit:
+SkipError:
 
         ' Order matters. ExternalNo may return "+" form, and the "+" is then replaced by the
         ' international prefix. With "00", "+4930123" is sent as "004930123".
@@ -306,12 +306,12 @@ Block_Exit:
     End Function
 
     Public Function ExternalNo(ByVal sDest As String) As String
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + "  @  ExternalNo")
         Resume Next
-Block_Exit:
+SkipError:
 
         Dim sTrunk As String
 
@@ -383,12 +383,12 @@ Block_Exit:
     End Function
 
     Public Function Feature(ByVal sCode As String, sState As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.Feature
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ Feature(" & sCode & ")")
         Resume Next
-Block_Exit:
+SkipError:
 
         ' A code with no digits fails before anything else.
         sCode = DigitsOnly(sCode, False)
@@ -401,52 +401,52 @@ Block_Exit:
     End Function
 
     Public Function AgentLogin(sAgent As String, sGroup As String, sPassword As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.AgentLogin
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ AgentLogin(" & sAgent & ")")
         Resume Next
-Block_Exit:
+SkipError:
 
         Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
     End Function
     Public Function AgentChangeState(sAgent As String, ByVal sState As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.AgentChangeState
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ AgentLogout(" & sAgent & ")")
         Resume Next
-Block_Exit:
+SkipError:
 
         Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
     End Function
     Public Function AgentLogout(sAgent As String, sGroup As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.AgentLogout
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ AgentLogout(" & sAgent & ")")
         Resume Next
-Block_Exit:
+SkipError:
 
         Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
     End Function
     Public Function Pickup(ByVal sNumber As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.Pickup
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ Pickup(" & sNumber & ")")
         Resume Next
-Block_Exit:
+SkipError:
 
         Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
     End Function
     Public Function Answer(ConnectionId As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.Answer
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ Answer")
         Resume Next
-Block_Exit:
+SkipError:
 
         ' The request carries only the session id. ConnectionId is not sent, so the service
         ' decides which call is answered.
@@ -454,66 +454,66 @@ Block_Exit:
         Return New UCClient.dbResult("SUCCESS")
     End Function
     Public Function Hangup(ByVal ConnectionId As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.Hangup
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ Hangup")
         Resume Next
-Block_Exit:
+SkipError:
 
         SessionSend(m_Session, "GET /api?session_id=" & m_SessionId & "&cmd=CallHangup HTTP/1.1", "")
         Return New UCClient.dbResult("PENDING")
     End Function
     Public Function Hold(ConnectionId As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.Hold
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ Hold")
         Resume Next
-Block_Exit:
+SkipError:
 
         ' Hold and Unhold differ only in hold=1 versus hold=0 on the same command.
         SessionSend(m_Session, "GET /api?hold=1&session_id=" & m_SessionId & "&cmd=CallHold HTTP/1.1", "")
         Return New UCClient.dbResult("PENDING")
     End Function
     Public Function Unhold(ConnectionId As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.Unhold
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ Unhold")
         Resume Next
-Block_Exit:
+SkipError:
 
         SessionSend(m_Session, "GET /api?hold=0&session_id=" & m_SessionId & "&cmd=CallHold HTTP/1.1", "")
         Return New UCClient.dbResult("PENDING")
     End Function
     Public Function TransferBlind(ConnectionId As String, ByVal sDest As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.TransferBlind
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ TransferBlind(" & sDest & ")")
         Resume Next
-Block_Exit:
+SkipError:
 
         Return New UCClient.dbResult("PENDING")
     End Function
     Public Function Deflect(ConnectionId As String, Number As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.Deflect
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ Deflect(" & Number & ")")
         Resume Next
-Block_Exit:
+SkipError:
 
         Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
     End Function
     Public Function SetupTransfer(ConnectionId As String, ByVal sDest As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.SetupTransfer
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ SetupTransfer(" & sDest & ")")
         Resume Next
-Block_Exit:
+SkipError:
 
         ' This blocks the calling thread for one second between the hold request and the
         ' consultation call. The hold result is ignored, and MakeCall's result is returned.
@@ -523,12 +523,12 @@ Block_Exit:
         Return MakeCall(sDest, "")
     End Function
     Public Function SetupConference(ConnectionId As String, ByVal sDest As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.SetupConference
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ SetupConference(" & sDest & ")")
         Resume Next
-Block_Exit:
+SkipError:
 
         ' Unlike SetupTransfer, there is no pause between hold and dialling.
         Hold(ConnectionId)
@@ -536,12 +536,12 @@ Block_Exit:
         Return MakeCall(sDest, "")
     End Function
     Public Function TransferCancel(ConnectionId As String, ConsultId As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.TransferCancel
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ TransferCancel")
         Resume Next
-Block_Exit:
+SkipError:
 
         ' The consultation call is hung up before the original call is taken off hold. The Hangup
         ' request does not name ConsultId.
@@ -550,22 +550,22 @@ Block_Exit:
     End Function
 
     Public Function TransferComplete(ConnectionId As String, ConsultId As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.TransferComplete
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ TransferComplete")
         Resume Next
-Block_Exit:
+SkipError:
 
         Return New UCClient.dbResult("PENDING")
     End Function
     Public Function ConferenceComplete(ConnectionId As String, ConsultId As String) As UCClient.dbResult Implements Interfaces.IDeviceTelephony.ConferenceComplete
-        On Error GoTo Block_Err
-        GoTo Block_Exit
-Block_Err:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         DealError(Err.Description + " @ ConferenceComplete")
         Resume Next
-Block_Exit:
+SkipError:
 
         Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
     End Function

@@ -95,12 +95,12 @@ Partial Public Class Device
     Public Function GetConnection(ByRef ConnectionId As String, ByRef State As String) As Connection
         ' An error is logged and execution resumes at the next statement, so a failing step does
         ' not stop the method. The same pattern is used throughout.
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ GetConnection")
         Resume Next
-L1:
+SkipError:
         ' An id of "*" is treated like an empty id, so the first connection whose state matches is
         ' returned.
         If ConnectionId = "*" Then
@@ -156,12 +156,12 @@ L1:
     End Property
 
     Friend Function InitializeBase(Config As dbPacket) As dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ InitializeBase")
         Resume Next
-L1:
+SkipError:
         ' Passing an equal configuration returns early and leaves m_ConfigChanged as it was.
         If m_Config IsNot Nothing AndAlso m_Config.Equals(Config) Then
             Return New dbResult("SUCCESS")
@@ -185,12 +185,12 @@ L1:
     ''' </summary>
     Public Function GetConnection(ByRef iIndex As Integer) As Connection
         Dim iCount As Integer
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ GetConnection (Index)")
         Resume Next
-L1:
+SkipError:
         Dim xConn As dbPacket
         For Each oConn As Connection In Connections
             If oConn IsNot Nothing AndAlso Len(oConn.Id) > 0 Then
@@ -211,12 +211,12 @@ L1:
     ''' </summary>
     Public ReadOnly Property ConnectionsCount As Integer
         Get
-            On Error GoTo L0
-            GoTo L1
-L0:
+            On Error GoTo HandleError
+            GoTo SkipError
+HandleError:
             Common.DealError(Err.Description & " @ ConnectionsCount")
             Resume Next
-L1:
+SkipError:
             Dim iCount As Integer = 0
             SyncLock Connections.SyncRoot
                 For Each oConn As Connection In Connections
@@ -235,12 +235,12 @@ L1:
     ''' </summary>
     Default Public ReadOnly Property ConnectionIndex(sId As String) As Integer
         Get
-            On Error GoTo L0
-            GoTo L1
-L0:
+            On Error GoTo HandleError
+            GoTo SkipError
+HandleError:
             Common.DealError(Err.Description & " @ ConnectionIndex")
             Resume Next
-L1:
+SkipError:
             Dim iCount As Integer = 0
             SyncLock Connections.SyncRoot
                 For Each oConn As Connection In Connections
@@ -257,12 +257,12 @@ L1:
     End Property
 
     Private Sub PostPrivateEvent(sEvent As String, Optional Vars As dbPacket = Nothing)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ PostPrivateEvent")
         Resume Next
-L1:
+SkipError:
         If Vars Is Nothing Then
             Vars = New dbPacket("Packet")
         End If
@@ -281,12 +281,12 @@ L1:
     End Sub
 
     Friend Sub PostEvent(sEvent As String, Optional Vars As dbPacket = Nothing)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ PostEvent")
         Resume Next
-L1:
+SkipError:
         If Vars Is Nothing Then
             Vars = New dbPacket()
         End If
@@ -300,12 +300,12 @@ L1:
     End Sub
 
     Friend Sub PostEventError(sError As String)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ PostEventError")
         Resume Next
-L1:
+SkipError:
         Dim xEvent As New dbPacket()
         ' The text is passed through QT with the application name before it is logged and sent, so
         ' the log and the event carry the same text.
@@ -322,12 +322,12 @@ L1:
     End Sub
 
     Friend Sub PostEventInfo(sInfo As String)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ PostEventInfo")
         Resume Next
-L1:
+SkipError:
         Dim xEvent As New dbPacket()
         AppendLog(QT("Information:", False, "", "") & " " & sInfo, "")
         EventNo = CInt(IIf(EventNo = 100000, 1, EventNo + 1))
@@ -341,12 +341,12 @@ L1:
     End Sub
 
     Protected Sub PostStateEvent(sDeviceState As String, Optional sAvailability As String = "")
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo HandleError
+        GoTo SkipError
+HandleError:
         Common.DealError(Err.Description & " @ PostStateEvent")
         Resume Next
-L1:
+SkipError:
         ' States are stored in upper case, so a repeated state in any casing raises no event and
         ' leaves the availability unchanged.
         If m_State = UCase(sDeviceState) Then
