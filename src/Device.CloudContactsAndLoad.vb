@@ -259,7 +259,7 @@ SkipError:
     End Function
 
 
-    Public Function DoAction1Custom(ByVal sAction As String, ByVal sContactId As String, ByVal xValues As dbPacket) As dbResult
+    Public Function DoCustomAction(ByVal sAction As String, ByVal sContactId As String, ByVal xValues As dbPacket) As dbResult
         On Error GoTo HandleError
         GoTo SkipError
 HandleError:

@@ -236,7 +236,7 @@ EH:     DealError(Err.Description & "  @  Search")
     Function Delete(sType As String, sEntityId As String) As dbResult Implements IDeviceContacts.Delete
 
         On Error GoTo EH
-        Return Delete1(sType, sEntityId)
+        Return DeleteContact(sType, sEntityId)
 EH:     DealError(Err.Description & " @ DeleteMessage")
         Resume Next
     End Function
@@ -244,7 +244,7 @@ EH:     DealError(Err.Description & " @ DeleteMessage")
     Function Save(sType As String, sEntityId As String, xValues As dbPacket) As dbResult Implements IDeviceContacts.Save
 
         On Error GoTo EH
-        Return Save1(sType, sEntityId, xValues)
+        Return SaveContact(sType, sEntityId, xValues)
 EH:     DealError(Err.Description & " @ Save")
         Resume Next
     End Function
@@ -314,11 +314,11 @@ EH:     DealError(Err.Description & "  @  basDevice.ValidateDestination")
     End Function
 
     Function DoAction(sAction As String, sContactId As String, xValues As dbPacket) As dbResult Implements IDevice.DoAction
-        Return DoAction1(sAction, sContactId, xValues)
+        Return DoContactAction(sAction, sContactId, xValues)
     End Function
 
     Function GetContactData(sType As String, sContactId As String) As dbResult Implements Interfaces.IDevice.GetContactData
-        Return GetContactData1(sType, sContactId)
+        Return GetContact(sType, sContactId)
     End Function
 
     Function DoAction(sAction As String, sContactId As String) As dbResult Implements IDeviceTelephony.DoAction

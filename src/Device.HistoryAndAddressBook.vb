@@ -54,7 +54,7 @@ Partial Public Class Device
 						xEntity = m_Directory.SubPacket("Dev" & Replace(xCall.Value("CallHistory\CallerTel", vbNullString), "+", "_"))
 						If xEntity.Valid Then xCall.Value("CallerContact\Name", vbNullString) = xEntity.Value("Name", vbNullString)
 
-						Dim xSearch As dbResult = Search1("Contact", New dbFilter("Telephone", xCall.Value("CallHistory\CallerTel", vbNullString)))
+						Dim xSearch As dbResult = SearchContacts("Contact", New dbFilter("Telephone", xCall.Value("CallHistory\CallerTel", vbNullString)))
 						If xSearch.Success Then
 							xCall.Value("CallerContact\Name", vbNullString) = xSearch.FirstEntity.Value("DisplayName", vbNullString)
 							xCall.Value("CallerContact\ForeignId", vbNullString) = xSearch.FirstEntity.Id
@@ -65,7 +65,7 @@ Partial Public Class Device
 						xEntity = m_Directory.SubPacket("Dev" & Replace(xCall.Value("CallHistory\CalledTel", vbNullString), "+", "_"))
 						If xEntity.Valid Then xCall.Value("CalledContact\Name", vbNullString) = xEntity.Value("Name", vbNullString)
 
-						Dim xSearch As dbResult = Search1("Contact", New dbFilter("Telephone", xCall.Value("CallHistory\CalledTel", vbNullString)))
+						Dim xSearch As dbResult = SearchContacts("Contact", New dbFilter("Telephone", xCall.Value("CallHistory\CalledTel", vbNullString)))
 						If xSearch.Success Then
 							xCall.Value("CalledContact\Name", vbNullString) = xSearch.FirstEntity.Value("DisplayName", vbNullString)
 							xCall.Value("CalledContact\ForeignId", vbNullString) = xSearch.FirstEntity.Id
@@ -115,7 +115,7 @@ Partial Public Class Device
 			xEntity = m_Directory.SubPacket("Dev" & Replace(oleReader.Item("CallerTel") & "", "+", "_"))
 			xCall.Value("CallerContact\Name", vbNullString) = xEntity.Value("Name", vbNullString)
 
-			Dim xSearch As dbResult = Search1("Contact", New dbFilter("Telephone", oleReader.Item("CallerTel")))
+			Dim xSearch As dbResult = SearchContacts("Contact", New dbFilter("Telephone", oleReader.Item("CallerTel")))
 			If xSearch.Success Then
 				xCall.Value("CallerContact\Name", vbNullString) = xSearch.FirstEntity.Value("DisplayName", vbNullString)
 				xCall.Value("CallerContact\ForeignId", vbNullString) = xSearch.FirstEntity.Id
@@ -125,7 +125,7 @@ Partial Public Class Device
 			xEntity = m_Directory.SubPacket("Dev" & Replace(oleReader.Item("CalledTel") & "", "+", "_"))
 			xCall.Value("CalledContact\Name", vbNullString) = xEntity.Value("Name", vbNullString)
 
-			Dim xSearch2 As dbResult = Search1("Contact", New dbFilter("Telephone", oleReader.Item("CalledTel")))
+			Dim xSearch2 As dbResult = SearchContacts("Contact", New dbFilter("Telephone", oleReader.Item("CalledTel")))
 			If xSearch2.Success Then
 				xCall.Value("CalledContact\Name", vbNullString) = xSearch2.FirstEntity.Value("DisplayName", vbNullString)
 				xCall.Value("CalledContact\ForeignId", vbNullString) = xSearch2.FirstEntity.Id
@@ -193,7 +193,7 @@ NextRow:
 	''' Searches the address book, in the cloud or in the local contact file; an Id lookup wins
 	''' over every other criterion.
 	''' </summary>
-	Private Function Search1(ByVal sType As String, ByVal Filter As dbPacket) As dbResult
+	Private Function SearchContacts(ByVal sType As String, ByVal Filter As dbPacket) As dbResult
 		On Error GoTo [Catch]
 
 [Try]: ' ************************************************************************************************
@@ -252,12 +252,12 @@ NextRow:
 
 [Catch]: ' ************************************************************************************************
 
-		DealError(Err.Description & "  @  Search1")
+		DealError(Err.Description & "  @  SearchContacts")
 		Resume Next
 
 	End Function
 
-	Private Function Delete1(ByVal sType As String, ByVal sEntityId As String) As dbResult
+	Private Function DeleteContact(ByVal sType As String, ByVal sEntityId As String) As dbResult
 		On Error GoTo [Catch]
 
 [Try]: ' ************************************************************************************************
@@ -267,7 +267,7 @@ NextRow:
 		m_Contacts.Value("Id" & sEntityId, vbNullString) = ""
 		On Error Resume Next
 		My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
-		If Err.Number <> 0 Then DealError(Err.Description & " @ Delete1") : Return New dbResult("FAILURE", "NOTAVAILABLE")
+		If Err.Number <> 0 Then DealError(Err.Description & " @ DeleteContact") : Return New dbResult("FAILURE", "NOTAVAILABLE")
 		On Error GoTo [Catch]
 
 		PostEvent("CONTACTREMOVE", New dbPacket("Packet", "Id=" & sEntityId))
@@ -276,12 +276,12 @@ NextRow:
 
 [Catch]: ' ************************************************************************************************
 
-		DealError(Err.Description & " @ Delete1")
+		DealError(Err.Description & " @ DeleteContact")
 		Resume Next
 
 	End Function
 
-	Private Function DoAction1(ByVal sAction As String, ByVal sContactId As String, ByVal xValues As dbPacket) As dbResult
+	Private Function DoContactAction(ByVal sAction As String, ByVal sContactId As String, ByVal xValues As dbPacket) As dbResult
 		On Error GoTo [Catch]
 
 [Try]: ' ************************************************************************************************
@@ -308,8 +308,8 @@ NextRow:
 					If IsFalse(xValues.Value("Location\Area\NonGeographic", vbNullString)) Then xForm.Packet.Value("Address\Main\Town", vbNullString) = xValues.Value("Location\Area\Name", vbNullString)
 				End If
 			Case Else
-				' Actions other than show and create are passed to DoAction1Custom.
-				Return DoAction1Custom(sAction, sContactId, xValues)
+				' Actions other than show and create are passed to DoCustomAction.
+				Return DoCustomAction(sAction, sContactId, xValues)
 		End Select
 
 		xForm.Show()
@@ -321,12 +321,12 @@ NextRow:
 
 [Catch]: ' ************************************************************************************************
 
-		DealError(Err.Description & " @ DoAction1")
+		DealError(Err.Description & " @ DoContactAction")
 		Resume Next
 
 	End Function
 
-	Private Function Save1(ByVal sType As String, ByVal sEntityId As String, ByVal xValues As dbPacket) As Object
+	Private Function SaveContact(ByVal sType As String, ByVal sEntityId As String, ByVal xValues As dbPacket) As Object
 		On Error GoTo [Catch]
 
 [Try]: ' ************************************************************************************************
@@ -336,7 +336,7 @@ NextRow:
 		If UCase(sType) <> "CONTACT" Then Return New dbResult("FAILURE", "WRONGTYPE")
 		If m_Cloud Then Return CloudSave(sType, sEntityId, xValues)
 
-		' Each number is enclosed in commas, e.g. ",0123,4567,", so Search1 can match whole
+		' Each number is enclosed in commas, e.g. ",0123,4567,", so SearchContacts can match whole
 		' numbers with ",number,".
 		Dim sNumbers As String = ","
 		For Each xEntity In xValues.SubPacket("Telephone", False).SubPackets
@@ -352,7 +352,7 @@ NextRow:
 		m_Contacts.SubPacket("Id" & sEntityId, True) = xValues.Clone("")
 		On Error Resume Next
 		My.Computer.FileSystem.WriteAllText(m_ContactFile, m_Contacts.OuterXml, False)
-		If Err.Number <> 0 Then DealError(Err.Description & " @ Save1") : Return New dbResult("FAILURE", "NOTAVAILABLE")
+		If Err.Number <> 0 Then DealError(Err.Description & " @ SaveContact") : Return New dbResult("FAILURE", "NOTAVAILABLE")
 		On Error GoTo [Catch]
 
 		xValues.Value("Id", vbNullString) = sEntityId
@@ -370,12 +370,12 @@ NextRow:
 
 [Catch]: ' ************************************************************************************************
 
-		DealError(Err.Description & " @ Save1")
+		DealError(Err.Description & " @ SaveContact")
 		Resume Next
 
 	End Function
 
-	Private Function GetContactData1(ByVal sType As String, ByVal sContactId As String) As dbResult
+	Private Function GetContact(ByVal sType As String, ByVal sContactId As String) As dbResult
 		On Error GoTo [Catch]
 
 [Try]: ' ************************************************************************************************
@@ -394,7 +394,7 @@ NextRow:
 
 [Catch]: ' ************************************************************************************************
 
-		DealError(Err.Description & " @ GetContactData1")
+		DealError(Err.Description & " @ GetContact")
 		Resume Next
 
 	End Function
@@ -403,7 +403,7 @@ NextRow:
 	''' Fills Call\&lt;sType&gt;Contact for the caller or called side; numbers with no telephone
 	''' are left alone.
 	''' </summary>
-	Private Sub AddContact1(ByVal xPacket As dbPacket, ByVal sType As String)
+	Private Sub AddContact(ByVal xPacket As dbPacket, ByVal sType As String)
 		On Error GoTo [Catch]
 
 [Try]: ' ************************************************************************************************
@@ -431,12 +431,12 @@ NextRow:
 
 [Catch]: ' ************************************************************************************************
 
-		DealError(Err.Description & " @ AddContact1")
+		DealError(Err.Description & " @ AddContact")
 		Resume Next
 
 	End Sub
 	''' <summary>
-	''' Like AddContact1, but the directory name and department win, names seen earlier are
+	''' Like AddContact, but the directory name and department win, names seen earlier are
 	''' reused, and only digits count toward the extension length.
 	''' </summary>
 	Public Sub FirstAddContact(ByVal xPacket As dbPacket, ByVal sType As String) Implements UCClient.Interfaces.IDeviceContacts.FirstAddContact

@@ -17,7 +17,7 @@ Partial Public Class Device
 
 
 
-    Public Sub ParseJson1(sText As String, sParent As String, xEvent As dbPacket)
+    Public Sub ParseJson(sText As String, sParent As String, xEvent As dbPacket)
         On Error GoTo errProc
 
         If xEvent Is Nothing Then xEvent = New dbPacket
@@ -60,7 +60,7 @@ Partial Public Class Device
 
                 xEvent.SubPacket(sParent & "\" & sLeft) = New dbPacket
 
-                ParseJson1(sValue, sParent & "\" & sLeft, xEvent)
+                ParseJson(sValue, sParent & "\" & sLeft, xEvent)
 
             ElseIf Left(sText, 1) = "[" Then
                 sValue = ""
@@ -81,7 +81,7 @@ Partial Public Class Device
                 sValue = Trim(Mid(sValue, 2, Len(sValue) - 2))
 
                 xEvent.SubPacket(sParent & "\" & sLeft) = New dbPacket
-                ParseJson1(sValue, sParent & "\" & sLeft, xEvent)
+                ParseJson(sValue, sParent & "\" & sLeft, xEvent)
 
             Else
                 ' A scalar ends at the first ", " or " }", whichever comes first. For "1", "b" : 2
