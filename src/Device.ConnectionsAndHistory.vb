@@ -146,8 +146,8 @@ SkipError:
             Return ""
         End If
 
-        Dim sDoneBefore As String = ""
-        Dim xConnection As Connection = GetConnection(sDoneBefore, sState)
+        Dim sConnectionId As String = ""
+        Dim xConnection As Connection = GetConnection(sConnectionId, sState)
         If xConnection Is Nothing Then
             Return ""
         Else
@@ -189,16 +189,13 @@ SkipError:
         ' Returns Nothing for an empty id, but "" when no held connection exists.
         If Len(sConsultId) = 0 Then Return Nothing
 
-        Dim sDoneBefore = ""
+        Dim sConnectionId = ""
         Dim sState = "HeldXfer"
-        Dim xConnection = GetConnection(sDoneBefore, sState)
+        Dim xConnection = GetConnection(sConnectionId, sState)
         If xConnection Is Nothing Then
-            sState = ""
-            sDoneBefore = "Held"
-            ' Falls back to a plain held connection only when none is held for transfer. The
-            ' variable names are swapped here, but the call still passes "" first and "Held" as
-            ' the state.
-            xConnection = GetConnection(sState, sDoneBefore)
+            sState = "Held"
+            ' Falls back to a plain held connection only when none is held for transfer.
+            xConnection = GetConnection(sConnectionId, sState)
         End If
         If xConnection Is Nothing Then Return ""
 
@@ -343,7 +340,6 @@ SkipError:
 
     End Sub
 
-    '-------------------------------F12-----------------------------
     Private Sub FirstLoad()
 
         On Error GoTo HandleError
@@ -452,7 +448,6 @@ SkipError:
 
     End Sub
 
-    '-------------------------------F2-----------------------------
     Private Sub FirstWriteCall(ByVal xCall As UCClient.dbPacket)
 
         On Error GoTo HandleError
@@ -463,20 +458,20 @@ HandleError:
 SkipError:
 
         ' A call without _LocalStart defaults to Now, giving 0 seconds, so it is never written.
-        Dim iI As Long = DateDiff(DateInterval.Second, CDate(xCall.Value("_LocalStart", Now)), Now)
+        Dim iDuration As Long = DateDiff(DateInterval.Second, CDate(xCall.Value("_LocalStart", Now)), Now)
 
         If gContactCache Is Nothing Then Return
         ' Calls of 2 seconds or less are not recorded.
-        If iI <= 2 Then Return
+        If iDuration <= 2 Then Return
 
         ' History start times are stored in UTC; _LocalStart is local time.
-        Dim nd As Date = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
+        Dim dStart As Date = CDate(xCall.Value("_LocalStart", Now)).ToUniversalTime
 
         Dim cmd As New OleDbCommand("insert into [Calls] ([Start], [Duration], [CallerTel], [CalledTel], [Direction], [Missed],[Recorded])" &
         " values (@Start, @Duration, @CallerTel, @CalledTel, @Direction, @Missed, @Recorded)", gContactCache)
 
-        cmd.Parameters.AddWithValue("@Start", nd)
-        cmd.Parameters.AddWithValue("@Duration", iI)
+        cmd.Parameters.AddWithValue("@Start", dStart)
+        cmd.Parameters.AddWithValue("@Duration", iDuration)
         ' Numbers are truncated to 25 characters and direction to its first letter, to fit the
         ' columns.
         cmd.Parameters.AddWithValue("@CallerTel", Left(xCall.Value("Call\CallerContact\Tel"), 25))
@@ -491,7 +486,7 @@ SkipError:
         Dim xConnection As New UCClient.dbPacket("ConnectionHistory")
         ' Marks the event as history data rather than a live connection to display.
         xConnection.Value("NoShow") = "1"
-        xConnection.Value("Start") = nd
+        xConnection.Value("Start") = dStart
         xConnection.Value("DurationTotal") = DateDiff(DateInterval.Second, CDate(xCall.Value("_LocalStart", Now)), Now)
         xConnection.Value("Direction") = Left(xCall.Value("Direction"), 1)
         xConnection.Value("CallHistory\CallerTel") = xCall.Value("Call\CallerContact\Tel")
