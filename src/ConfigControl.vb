@@ -48,8 +48,6 @@ Resume Next
         m_Config = _Config
         If m_Config Is Nothing Then m_Config = New dbPacket
 
-        Dim Config As New dbPacket
-
         If IsTrue(m_Config.Value("SessionOnly", Nothing)) Then
             Me.Height = 205
         Else
@@ -85,7 +83,7 @@ Resume Next
         Dim dCmd As OleDbCommand
         Dim rLoc As OleDbDataReader
         Dim l As clsLocation
-        Dim n As New clsLocation
+        Dim n As clsLocation
 
         n = locCountry.SelectedItem
 

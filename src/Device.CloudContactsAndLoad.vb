@@ -271,10 +271,9 @@ SkipError:
         Select Case UCase(sAction)
             Case "SHOWPHONE"
                 Dim hWnd As Int32
-                Dim className As String = "Qt5QWindowIcon"
                 ' FindWindowClass returns the first top-level window with this class name, or 0
                 ' when none exists.
-                hWnd = Win32.FindWindowClass(className, 0)
+                hWnd = Win32.FindWindowClass("Qt5QWindowIcon", 0)
                 If hWnd <> 0 Then
                     ' A show command of 1 restores the window if it is minimised before it is
                     ' brought forward.
@@ -312,8 +311,6 @@ HandleError:
         AppendLog("Error: " & m_Error, "")
         Resume Next
 SkipError:
-
-        Dim xResult As New dbResult("SUCCESS")
 
         ' Load does nothing when it is already ready and unchanged. A changed config on a ready
         ' device unloads it before reloading.

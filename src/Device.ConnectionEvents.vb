@@ -23,15 +23,9 @@ Partial Public Class Device
         Dim i As Integer
         Dim oC As Connection
         Dim iConnId As Integer
-        Dim sTmp As String, sNumber As String
-        Dim bSend As Boolean
-        Dim bHeld As Boolean
+        Dim sNumber As String
         Dim sDeviceState As String
-        Dim jNumber As dbPacket, jCaller As dbPacket, jCalled As dbPacket
         Dim sCallerTel As String, sCalledTel As String
-        Dim sCallerId As String, sCalledId As String
-        Dim sCfuCallerId As String, sCfuCalledId As String
-        Dim bRefreshCaller As Boolean, bRefreshCalled As Boolean
 
         sDeviceState = "ONHOOK"
         ' An empty ConnId raises nothing.
@@ -75,8 +69,6 @@ Partial Public Class Device
         End If
 
         SyncLock Connections.SyncRoot
-            bSend = False
-
             If Len(ConnId) > 0 Then
                 iConnId = 0
                 ' Ends with i on the matching slot, or at UBound + 1 when none matches. iConnId
@@ -149,7 +141,7 @@ Partial Public Class Device
                            Vars.Value("Call\CallerContact\Name", Connections(i).Value("Call\CallerContact\Name", "@@@")) <> Connections(i).Value("Call\CallerContact\Name", "@@@") OrElse
                            IsTrue(Vars.Value("Refresh")))) Then
                         Connections(i).SubPacket("Call", False).Remove("CallerContact")
-                        Select Case CStr(Vars.Value("Call\CallerContact\ClassType"))
+                        Select Case Vars.Value("Call\CallerContact\ClassType")
                             Case "CI", "CU"
                                 If m_MinSearchLen > 0 Then
                                 End If
@@ -165,7 +157,7 @@ Partial Public Class Device
                            Vars.Value("Call\CalledContact\Name", Connections(i).Value("Call\CalledContact\Name", "@@@")) <> Connections(i).Value("Call\CalledContact\Name", "@@@") OrElse
                            IsTrue(Vars.Value("Refresh"))) Then
                             Connections(i).SubPacket("Call", False).Remove("CalledContact")
-                            Select Case CStr(Vars.Value("Call\CalledContact\ClassType"))
+                            Select Case Vars.Value("Call\CalledContact\ClassType")
                                 Case "CI", "CU"
                                     If m_MinSearchLen > 0 Then
                                     End If
@@ -297,7 +289,6 @@ EH:
         Dim sHeldConnectionId As String
         Dim p As New dbPacket("Actions")
         Dim q As dbPacket
-        Dim sAnsSuffix As String
 
 
         sConnectionId = xPacket.Id

@@ -20,7 +20,7 @@ Partial Public Class Device
     Protected m_State As String = STATE_INITIALIZING
     Protected m_UserState As String = STATE_ONLINE
     Protected m_Availability As String = STATE_UNKNOWN
-    Protected m_AvailabilityUntil As DateTime = CType(Nothing, DateTime)
+    Protected m_AvailabilityUntil As DateTime
 
     Protected Friend m_Config As New dbPacket("Configuration")
     Protected m_Ready As Boolean = False
@@ -173,15 +173,14 @@ EH:     DealError(Err.Description & "  @  GetMessages")
 
         On Error GoTo EH
 
-        Dim aWho() As String, sWho As String, sName As String, IsTel As Boolean
+        Dim aWho() As String, sWho As String
         ' Only the digits of the telephone filter are compared.
-        Dim sTel As String = DigitsOnly(CType(Filter.Value("Telephone"), String), False)
+        Dim sTel As String = DigitsOnly(Filter.Value("Telephone"), False)
         Dim bNoSearch As Boolean = True
         Dim bFound As Boolean = True
-        Dim sFind As String
         ' Comma-separated words in "Who" are each required, so a peer matches only when every word
         ' is found.
-        aWho = WordsOnly(CType(CType(Filter.Value("Who"), String), String), True).Split(",")
+        aWho = WordsOnly(Filter.Value("Who"), True).Split(",")
         For Each sWho In aWho
             If Len(sWho) > 0 Then bNoSearch = False
         Next sWho
@@ -204,8 +203,8 @@ EH:     DealError(Err.Description & "  @  GetMessages")
                     ' TelSearch is a comma-delimited list, so the commas force a whole-entry
                     ' match. The second test tries seven digits from the second one, e.g.
                     ' "0123456789" tries "1234567".
-                    If InStr(CType(xItem.Value("TelSearch"), String), "," & sTel & ",") Then
-                    ElseIf InStr(CType(xItem.Value("TelSearch"), String), "," & Mid(sTel, 2, 7) & ",") Then
+                    If InStr(xItem.Value("TelSearch"), "," & sTel & ",") Then
+                    ElseIf InStr(xItem.Value("TelSearch"), "," & Mid(sTel, 2, 7) & ",") Then
                     Else
                         Continue For
                     End If
@@ -215,7 +214,7 @@ EH:     DealError(Err.Description & "  @  GetMessages")
                     For Each sWho In aWho
                         ' Each word must follow a comma in Search, so it matches only the start of
                         ' an entry and ignores case.
-                        If InStr(CType(xItem.Value("Search"), String), "," & sWho, CompareMethod.Text) = 0 Then
+                        If InStr(xItem.Value("Search"), "," & sWho, CompareMethod.Text) = 0 Then
                             bFound = False
                             Exit For
                         End If
@@ -401,7 +400,7 @@ EH:     DealError(Err.Description & "  @  basMELMEFEN.RequestPeer")
                 If m_Startup = -999 Then Exit Sub
                 ' The replacement session uses the Message type, the same as the command session
                 ' it replaces.
-                m_Session = New ClientTcpSession("127.0.0.1", 5505, "", (TcpSession.ClientSessionType.Message))
+                m_Session = New ClientTcpSession("127.0.0.1", 5505, "", TcpSession.ClientSessionType.Message)
         End Select
         Exit Sub
 
@@ -437,7 +436,7 @@ EH:     DealError(Err.Description & "  @  basMELMEFEN.m_Session_AsyncEvent")
             If m_Ready Then
                 ' The events channel is a second TCP connection to the same local port, separate
                 ' from the command session.
-                m_EventsSession = New ClientTcpSession("127.0.0.1", 5505, "", (TcpSession.ClientSessionType.Events))
+                m_EventsSession = New ClientTcpSession("127.0.0.1", 5505, "", TcpSession.ClientSessionType.Events)
             Else
                 PostEventError("Could not get session id")
             End If

@@ -135,9 +135,9 @@ errProc:
                         ' For an incoming ring, windows of these classes are hidden; a value of 0
                         ' means no window was found.
                         Dim hWnd As Integer = Win32.FindWindowClass("Qt5QWindowToolSaveBits", 0)
-                        If hWnd Then Win32.ShowWindow(CType(hWnd, IntPtr), 0)
+                        If hWnd Then Win32.ShowWindow(hWnd, 0)
                         hWnd = Win32.FindWindowClass("Qt5QWindowOwnDCIcon", 0)
-                        If hWnd Then Win32.ShowWindow(CType(hWnd, IntPtr), 0)
+                        If hWnd Then Win32.ShowWindow(hWnd, 0)
                 End Select
             Case "OPEN"
                 sState = "CONNECTED"

@@ -53,20 +53,16 @@ SkipError:
             Case "CONFIGURATIONCONTROL"
                 Return New ConfigControl With {.m_Device = Me}
             Case "SETTINGS"
-                Dim oSettings As New UCClient.dbPacket("Settings")
-                Return oSettings
+                Return New UCClient.dbPacket("Settings")
             Case "LOCALINFORMATION"
-                Dim oLocalInfo As New UCClient.dbPacket("LocalInformation")
-                Return oLocalInfo
+                Return New UCClient.dbPacket("LocalInformation")
             Case "AREA"
                 ' The argument is the text after the first colon. With no colon it is an empty
                 ' string.
                 Dim sLocation As String = Mid$(sProperty, InStr(sProperty & ":", ":") + 1)
-                Dim oLocalInfo As UCClient.dbPacket = Areas.GetLocation(sLocation, m_LocationId, False)
-                Return oLocalInfo
+                Return Areas.GetLocation(sLocation, m_LocationId, False)
             Case "FEATURES"
-                Dim oFeatures As New UCClient.dbPacket("Features")
-                Return oFeatures
+                Return New UCClient.dbPacket("Features")
             Case "CAPABILITIES"
                 ' The fixed flags below are set on the packet from Clone and override any entries
                 ' of the same name.
@@ -275,7 +271,6 @@ SkipError:
         Dim oPeers As UCClient.dbPacket
 
         oPeers = New UCClient.dbPacket("Peers")
-        Dim bBeta As Boolean = InStr(Command, "-beta", CompareMethod.Text) > 0
 
         Return oPeers
     End Function

@@ -120,7 +120,7 @@ SkipError:
                 If oConn IsNot Nothing AndAlso Len(oConn.Id) > 0 Then
                     If oConn.Id = ConnectionId Then
                         ConnectionId = oConn.Id
-                        State = CStr(oConn.Value("State"))
+                        State = oConn.Value("State")
                         ' The caller receives a new Connection built from this clone with call
                         ' actions added, rather than the array element itself.
                         xConn = oConn.Clone("")
@@ -135,7 +135,7 @@ SkipError:
                         ' Both ByRef arguments are overwritten with the id and state of the
                         ' connection found.
                         ConnectionId = oConn.Id
-                        State = CStr(oConn.Value("State"))
+                        State = oConn.Value("State")
                         xConn = oConn.Clone("")
                         AddCallActions(xConn)
                         Return New Connection(xConn)
@@ -174,7 +174,7 @@ SkipError:
             m_Config = New dbPacket("Configuration")
         End If
         ' When the configuration has no Id, a fresh GUID becomes the device id.
-        DeviceId = CStr(m_Config.Value("Id", Common.GetGuid(False)))
+        DeviceId = m_Config.Value("Id", Common.GetGuid(False))
         AppendLog("Initializing", "")
         Return New dbResult("SUCCESS")
     End Function
@@ -268,7 +268,7 @@ SkipError:
         End If
         ' Event numbers run from 1 to 100000 and then wrap back to 1. For example, 99999 becomes
         ' 100000, and the next event is 1.
-        EventNo = CInt(IIf(EventNo = 100000, 1, EventNo + 1))
+        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
         Vars.Value("EventNo") = EventNo
         Vars.Value("Event") = "Private"
         Vars.Value("Private\Event") = sEvent
@@ -290,7 +290,7 @@ SkipError:
         If Vars Is Nothing Then
             Vars = New dbPacket()
         End If
-        EventNo = CInt(IIf(EventNo = 100000, 1, EventNo + 1))
+        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
         Vars.Value("EventNo") = EventNo
         Vars.Value("Event") = sEvent
         If Len(Vars.Value("AccountId")) = 0 Then
@@ -311,7 +311,7 @@ SkipError:
         ' the log and the event carry the same text.
         sError = QT(sError, False, ApplicationName(), "")
         AppendLog(QT("Error:", False, "", "") & " " & sError, "")
-        EventNo = CInt(IIf(EventNo = 100000, 1, EventNo + 1))
+        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
         xEvent.Value("EventNo") = EventNo
         xEvent.Value("Event") = "ERROR"
         xEvent.Value("Text") = sError
@@ -330,7 +330,7 @@ HandleError:
 SkipError:
         Dim xEvent As New dbPacket()
         AppendLog(QT("Information:", False, "", "") & " " & sInfo, "")
-        EventNo = CInt(IIf(EventNo = 100000, 1, EventNo + 1))
+        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
         xEvent.Value("EventNo") = EventNo
         xEvent.Value("Event") = "INFO"
         xEvent.Value("Text") = sInfo
@@ -353,7 +353,7 @@ SkipError:
             Exit Sub
         End If
         Dim xEvent As New dbPacket("Packet")
-        EventNo = CInt(IIf(EventNo = 100000, 1, EventNo + 1))
+        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
         xEvent.Value("EventNo") = EventNo
         xEvent.Value("Event") = "STATEUPDATE"
         m_State = UCase(sDeviceState)
@@ -376,7 +376,7 @@ SkipError:
                         Dim xRemove As dbPacket = oConn.Clone("")
                         xRemove.Value("AccountId") = DeviceId
                         xRemove.Value("Event") = "CONNECTIONREMOVE"
-                        EventNo = CInt(IIf(EventNo = 100000, 1, EventNo + 1))
+                        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
                         xRemove.Value("EventNo") = EventNo
                         RaiseDeviceEvent(xRemove)
                     End If

@@ -319,8 +319,7 @@ lBlobError:
         On Error GoTo JsonToPacketError
 
         Dim xmlDoc As XmlDocument = JsonConvert.DeserializeXmlNode(sJson, "Packet") ' Create xml document using Json.NET
-        Dim respPacket As New dbPacket(xmlDoc.DocumentElement) ' convert xmldocument to packet 
-        Return respPacket
+        Return New dbPacket(xmlDoc.DocumentElement) ' convert xmldocument to packet
 JsonToPacketError:
         DealError(Err.Description & "  @  FromJson")
         Resume Next
