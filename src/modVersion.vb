@@ -8,9 +8,9 @@ Public Module modVersion
     ''' Returns "3.0.12", and GetVersionFull adds the revision to give "3.0.12.18128".
     ''' </summary>
     Public Function GetVersion() As String
-        Return "3.0." & Minor
+        Return Major & "." & Minor
     End Function
     Public Function GetVersionFull() As String
-        Return "3.0." & Minor & "." & Revision
+        Return Major & "." & Minor & "." & Revision
     End Function
 End Module
