@@ -163,8 +163,8 @@ SkipError:
         Dim sResp As String = ""
         ' An empty id posts to "contacts" to create a record. An id such as "42" posts to
         ' "contacts/42" to update it.
-        Dim sAuth As String = CloudRequest("contacts" & IIf(Len(sEntityId) > 0, "/", "") & sEntityId, sResp, "POST", xReq.ToJson(""))
-        Dim xResp As dbPacket = dbPacket.FromJson(sAuth)
+        Dim sReply As String = CloudRequest("contacts" & IIf(Len(sEntityId) > 0, "/", "") & sEntityId, sResp, "POST", xReq.ToJson(""))
+        Dim xResp As dbPacket = dbPacket.FromJson(sReply)
 
         If sResp = "200" Then
             Return New dbResult("SUCCESS")
@@ -194,7 +194,7 @@ HandleError:
 SkipError:
 
         Dim sResp As String = ""
-        Dim sAuth As String
+        Dim sReply As String
         Dim xReq As dbPacket
 
         xReq = New dbPacket
@@ -212,16 +212,16 @@ SkipError:
 
         ' The lookup order is Id first, then Telephone, then the combined name text.
         If Len(sId) > 0 Then
-            sAuth = CloudRequest("contacts/" & sId, sResp, "GET", xReq.ToJson(""))
+            sReply = CloudRequest("contacts/" & sId, sResp, "GET", xReq.ToJson(""))
         ElseIf Len(sNumber) > 0 Then
-            sAuth = CloudRequest("contacts?number=" & DigitsOnly(sNumber, False), sResp, "GET", xReq.ToJson(""))
+            sReply = CloudRequest("contacts?number=" & DigitsOnly(sNumber, False), sResp, "GET", xReq.ToJson(""))
         Else
-            sAuth = CloudRequest("contacts?who=" & HttpUtility.UrlEncode(sName), sResp, "GET", xReq.ToJson(""))
+            sReply = CloudRequest("contacts?who=" & HttpUtility.UrlEncode(sName), sResp, "GET", xReq.ToJson(""))
         End If
 
         ' A non-200 reply leaves xRes empty, so the loop adds nothing and NODATA is returned.
         If sResp = "200" Then
-            xRes = dbPacket.FromJson(sAuth)
+            xRes = dbPacket.FromJson(sReply)
         End If
 
         Dim xReturn As New dbPacket("Result")
